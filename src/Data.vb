@@ -26,7 +26,7 @@ Friend NotInheritable Class Data
     Private m_RecordRight As Record
 
     ' Return the record at the certain index.
-    Default Friend ReadOnly Property RecordAt(ByVal Index As Integer) As Record
+    Default Friend ReadOnly Property Item(ByVal Index As Integer) As Record
         Get
 
             If m_Records Is Nothing Then Return Nothing
@@ -145,27 +145,27 @@ Friend NotInheritable Class Data
         Dim Index As Integer
 
         ' Reset values.
-        RecordMaximal.CopyFrom(RecordAt(0))
-        RecordMinimal.CopyFrom(RecordAt(0))
-        RecordRight.CopyFrom(RecordAt(0))
-        RecordLeft.CopyFrom(RecordAt(RecordNumber - 1))
+        RecordMaximal.CopyFrom(Item(0))
+        RecordMinimal.CopyFrom(Item(0))
+        RecordRight.CopyFrom(Item(0))
+        RecordLeft.CopyFrom(Item(RecordNumber - 1))
 
         For Index = 0 To RecordNumber - 1
-            RecordMaximal.Time = New Date(System.Math.Max(RecordMaximal.Time.Ticks, RecordAt(Index).Time.Ticks))
-            RecordMaximal.Open = System.Math.Max(RecordMaximal.Open, RecordAt(Index).Open)
-            RecordMaximal.High = System.Math.Max(RecordMaximal.High, RecordAt(Index).High)
-            RecordMaximal.Low = System.Math.Max(RecordMaximal.Low, RecordAt(Index).Low)
-            RecordMaximal.Close = System.Math.Max(RecordMaximal.Close, RecordAt(Index).Close)
-            RecordMaximal.Volume = System.Math.Max(RecordMaximal.Volume, RecordAt(Index).Volume)
-            RecordMaximal.OpenInterest = System.Math.Max(RecordMaximal.OpenInterest, RecordAt(Index).OpenInterest)
+            RecordMaximal.Time = New Date(System.Math.Max(RecordMaximal.Time.Ticks, Item(Index).Time.Ticks))
+            RecordMaximal.Open = System.Math.Max(RecordMaximal.Open, Item(Index).Open)
+            RecordMaximal.High = System.Math.Max(RecordMaximal.High, Item(Index).High)
+            RecordMaximal.Low = System.Math.Max(RecordMaximal.Low, Item(Index).Low)
+            RecordMaximal.Close = System.Math.Max(RecordMaximal.Close, Item(Index).Close)
+            RecordMaximal.Volume = System.Math.Max(RecordMaximal.Volume, Item(Index).Volume)
+            RecordMaximal.OpenInterest = System.Math.Max(RecordMaximal.OpenInterest, Item(Index).OpenInterest)
 
-            RecordMinimal.Time = New Date(System.Math.Min(RecordMinimal.Time.Ticks, RecordAt(Index).Time.Ticks))
-            RecordMinimal.Open = System.Math.Min(RecordMinimal.Open, RecordAt(Index).Open)
-            RecordMinimal.High = System.Math.Min(RecordMinimal.High, RecordAt(Index).High)
-            RecordMinimal.Low = System.Math.Min(RecordMinimal.Low, RecordAt(Index).Low)
-            RecordMinimal.Close = System.Math.Min(RecordMinimal.Close, RecordAt(Index).Close)
-            RecordMinimal.Volume = System.Math.Min(RecordMinimal.Volume, RecordAt(Index).Volume)
-            RecordMinimal.OpenInterest = System.Math.Min(RecordMinimal.OpenInterest, RecordAt(Index).OpenInterest)
+            RecordMinimal.Time = New Date(System.Math.Min(RecordMinimal.Time.Ticks, Item(Index).Time.Ticks))
+            RecordMinimal.Open = System.Math.Min(RecordMinimal.Open, Item(Index).Open)
+            RecordMinimal.High = System.Math.Min(RecordMinimal.High, Item(Index).High)
+            RecordMinimal.Low = System.Math.Min(RecordMinimal.Low, Item(Index).Low)
+            RecordMinimal.Close = System.Math.Min(RecordMinimal.Close, Item(Index).Close)
+            RecordMinimal.Volume = System.Math.Min(RecordMinimal.Volume, Item(Index).Volume)
+            RecordMinimal.OpenInterest = System.Math.Min(RecordMinimal.OpenInterest, Item(Index).OpenInterest)
         Next Index
 
         ExpandRange(RecordMinimal.Open, RecordMaximal.Open)
