@@ -240,9 +240,9 @@ Public NotInheritable Class Chart
 
         ' Determine how many records can be displayed
         Data.RecordNumber = Floor((m_RectRight - m_RectLeft) / m_RecordSize)
-        ' The record count is capped to the records left after the offset, minus one. With 50
-        ' records and Offset 0, at most 49 slots are drawn, even if the width allows 100.
-        Data.RecordNumber = Min(Records.Count - 1 - Data.Offset, Data.RecordNumber)
+        ' The record count is capped to the records left after the offset. With 50 records and
+        ' Offset 0, at most 50 slots are drawn, even if the width allows 100.
+        Data.RecordNumber = Min(Records.Count - Data.Offset, Data.RecordNumber)
 
         Return True
 

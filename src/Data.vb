@@ -94,8 +94,8 @@ Friend NotInheritable Class Data
         End Get
         Set(ByVal Value As RecordSet)
 
-            ' Copy the records.
-            m_Records = New RecordSet(Value)
+            ' Copy the records and listen to the copy.
+            SetRecords(Value)
 
         End Set
     End Property
