@@ -88,6 +88,7 @@ Public Class DataImporter
         End While
 
         Records.Unlock()
+        Reader.Close()
 
         Return True
 
