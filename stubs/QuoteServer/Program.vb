@@ -128,7 +128,7 @@ Public Module Program
             Case "Y" : Return New Date(Time.Year, 1, 1)
         End Select
         Dim Minutes As Integer = CInt(Interval)
-        Return Time.Date.AddMinutes((Time.Hour * 60 + Time.Minute) \ Minutes * Minutes)
+        Return Time.Date.AddMinutes(((Time.Hour * 60 + Time.Minute) \ Minutes) * Minutes)
     End Function
 
 End Module
