@@ -193,7 +193,7 @@ Friend NotInheritable Class Data
         Set(ByVal Value As Integer)
 
             ' Get the necessary offset.
-            m_Offset = System.Math.Min(System.Math.Max(0, Value), m_Records.Count - 1)
+            m_Offset = System.Math.Max(0, System.Math.Min(Value, m_Records.Count - 1))
 
         End Set
     End Property

@@ -77,6 +77,12 @@ Public Class ChartTests
         Chart.BarSize = Chart.BarSizes.Huge
         Chart.RecordsOffset = 0
         Assert.Equal(3, Candles(Chart))
+        ' An offset set before the bars stays at the newest bar.
+        Dim Early As New Chart()
+        Early.RecordsOffset = 0
+        Early.TrendColorPositive = Color.Lime
+        Early.Records = Chart.Records
+        Assert.Equal(3, Candles(Early))
     End Sub
 
     <Fact>
