@@ -25,11 +25,13 @@ Public Class ChartTests
     End Function
 
     Private Shared Function Pixels(ByVal Image As Bitmap, ByVal Wanted As Color) As Integer
+        Dim Count As Integer = 0
         For X As Integer = 0 To Image.Width - 1
             For Y As Integer = 0 To Image.Height - 1
-                If Image.GetPixel(X, Y).ToArgb() = Wanted.ToArgb() Then Pixels += 1
+                If Image.GetPixel(X, Y).ToArgb() = Wanted.ToArgb() Then Count += 1
             Next
         Next
+        Return Count
     End Function
 
     Private Shared Function Differs(ByVal First As Bitmap, ByVal Second As Bitmap) As Boolean
@@ -44,15 +46,17 @@ Public Class ChartTests
     ' Runs of columns that hold a candle body.
     Private Shared Function Candles(ByVal Chart As Chart) As Integer
         Dim Image As Bitmap = Chart.SaveToBitmap(300, 200)
+        Dim Count As Integer = 0
         Dim Previous As Boolean = False
         For X As Integer = 0 To Image.Width - 1
             Dim Found As Boolean = False
             For Y As Integer = 0 To Image.Height - 1
                 If Image.GetPixel(X, Y).ToArgb() = Color.Lime.ToArgb() Then Found = True
             Next
-            If Found And Not Previous Then Candles += 1
+            If Found And Not Previous Then Count += 1
             Previous = Found
         Next
+        Return Count
     End Function
 
     <Fact>
