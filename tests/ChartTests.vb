@@ -232,6 +232,13 @@ Public Class ChartTests
             Dim Repainted As New Bitmap(View.Width, View.Height)
             View.DrawToBitmap(Repainted, New Rectangle(0, 0, View.Width, View.Height))
             Assert.True(Differs(Shown, Repainted))
+            ' Without Autorefresh the view is cleared to its ForeColor.
+            View.Autorefresh = False
+            View.Repaint()
+            Dim Cleared As New Bitmap(View.Width, View.Height)
+            View.DrawToBitmap(Cleared, New Rectangle(0, 0, View.Width, View.Height))
+            Assert.Equal(View.Width * View.Height, Pixels(Cleared, View.ForeColor))
+            Assert.False(View.Autorefresh)
         End Using
     End Sub
 
