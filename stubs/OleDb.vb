@@ -96,9 +96,10 @@ Namespace Global.System.Data.OleDb
             m_Connection = Connection
         End Sub
 
-        ' SQLite has no TOP; it takes LIMIT at the end.
-        Friend Shared Function ToSqlite(ByVal Text As String) As String
-            Return Regex.Replace(Text, "^\s*SELECT\s+TOP\s+(\d+)\s+(.*)$", "SELECT $2 LIMIT $1", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+        ' The statement for SQLite, which has no TOP; it takes LIMIT at the end.
+        Friend Function ToSqlite() As SqliteCommand
+            Dim Text As String = Regex.Replace(m_Text, "^\s*SELECT\s+TOP\s+(\d+)\s+(.*)$", "SELECT $2 LIMIT $1", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            Return New SqliteCommand(Text, m_Connection.Database)
         End Function
 
         Public Function ExecuteNonQuery() As Integer
@@ -110,7 +111,7 @@ Namespace Global.System.Data.OleDb
                 File.Open(Path, FileMode.CreateNew).Dispose()
                 Return -1
             End If
-            Using Command As New SqliteCommand(ToSqlite(m_Text), m_Connection.Database)
+            Using Command As SqliteCommand = ToSqlite()
                 Return Command.ExecuteNonQuery()
             End Using
         End Function
@@ -123,16 +124,14 @@ Namespace Global.System.Data.OleDb
     Public Class OleDbDataAdapter
         Implements IDisposable
 
-        Private m_Text As String
-        Private m_Connection As OleDbConnection
+        Private m_Command As OleDbCommand
 
         Public Sub New(ByVal Text As String, ByVal Connection As OleDbConnection)
-            m_Text = Text
-            m_Connection = Connection
+            m_Command = New OleDbCommand(Text, Connection)
         End Sub
 
         Public Function Fill(ByVal DataSet As DataSet, ByVal Table As String) As Integer
-            Using Command As New SqliteCommand(OleDbCommand.ToSqlite(m_Text), m_Connection.Database)
+            Using Command As SqliteCommand = m_Command.ToSqlite()
                 Using Adapter As New SqliteDataAdapter(Command)
                     Return Adapter.Fill(DataSet, Table)
                 End Using
