@@ -4,7 +4,8 @@
 ' uses, with only the members it calls, and hands the SQL on to SQLite through Mono.Data.Sqlite.
 ' A Jet Data Source is the database file, opened only if it exists. An SQLOLEDB Data Source is a
 ' folder that stands for the server and catalog X is the file X in it; master opens always and
-' takes only the CREATE DATABASE that makes a catalog. SELECT TOP n becomes SELECT ... LIMIT n.
+' takes only the CREATE DATABASE that makes a catalog. SELECT TOP n becomes SELECT ... LIMIT n, and
+' a TEXT column made by CREATE TABLE is TEXT COLLATE NOCASE, so that `=` ignores case, as in Jet.
 ' Sign-in (Integrated Security) is not rebuilt.
 Imports System.IO
 Imports System.Text.RegularExpressions
@@ -96,9 +97,10 @@ Namespace Global.System.Data.OleDb
             m_Connection = Connection
         End Sub
 
-        ' The statement for SQLite, which has no TOP; it takes LIMIT at the end.
+        ' The statement for SQLite, which has no TOP; it takes LIMIT at the end. Its text columns ignore case.
         Friend Function ToSqlite() As SqliteCommand
             Dim Text As String = Regex.Replace(m_Text, "^\s*SELECT\s+TOP\s+(\d+)\s+(.*)$", "SELECT $2 LIMIT $1", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            If Regex.IsMatch(Text, "^\s*CREATE\s+TABLE\s", RegexOptions.IgnoreCase) Then Text = Regex.Replace(Text, "\bTEXT\b", "TEXT COLLATE NOCASE", RegexOptions.IgnoreCase)
             Return New SqliteCommand(Text, m_Connection.Database)
         End Function
 

@@ -42,18 +42,22 @@ Public Class DataStorageTests
         Assert.True(Storage.Add("lse", "bp", TimeIntervals.Minute, Bar(1)))
         ' A second bar of the same series and minute is refused.
         Assert.False(Storage.Add("nyse", "ge", TimeIntervals.Day, Bar(1)))
+        ' Names compare ignoring case, as in Jet: the series is found as GetTickers lists it.
+        Assert.False(Storage.Add("NYSE", "IBM", TimeIntervals.Day, Bar(1)))
 
         Assert.Equal(New String() {"NYSE", "LSE"}, Storage.GetMarkets())
         Assert.Equal(New String() {"IBM", "GE"}, Storage.GetTickers("nyse"))
         Assert.Equal(New TimeIntervals() {TimeIntervals.Day, TimeIntervals.Week}, Storage.GetTimeIntervals("nyse", "ibm"))
 
-        Dim Stored As RecordSet = Storage.QueryData("nyse", "ibm", TimeIntervals.Day)
+        Dim Stored As RecordSet = Storage.QueryData("NYSE", "IBM", TimeIntervals.Day)
         Assert.Equal(TimeIntervals.Day, Stored.TimeInterval)
         Assert.Equal(New Date(2024, 1, 3, 10, 0, 0), Stored(0).Time)
         Assert.Equal(New Double() {1, 2, 0.5, 3.25, 300, 7},
                      New Double() {Stored(0).Open, Stored(0).High, Stored(0).Low, Stored(0).Close, Stored(0).Volume, Stored(0).OpenInterest})
         Assert.Equal(New Date(2024, 1, 1, 10, 0, 0), Stored(2).Time)
         Assert.Null(Storage.QueryData("nyse", "xyz", TimeIntervals.Day))
+        Assert.True(Storage.Remove("LSE", "BP", TimeIntervals.Minute))
+        Assert.Equal(New String() {"NYSE"}, Storage.GetMarkets())
     End Sub
 
     <Fact>
