@@ -118,36 +118,36 @@ Public Class Record
         Dim start As Integer
         Dim finish As Integer
         If TimeInterval = TimeIntervals.Minute Then
-            m_Time.Subtract(New TimeSpan(0, 0, 0, m_Time.Second, m_Time.Millisecond))
+            m_Time = m_Time.Subtract(New TimeSpan(0, 0, 0, m_Time.Second, m_Time.Millisecond))
         ElseIf TimeInterval = TimeIntervals.Minute5 Then
-            m_Time.Subtract(New TimeSpan(0, 0, m_Time.Minute Mod 5, m_Time.Second, m_Time.Millisecond))
+            m_Time = m_Time.Subtract(New TimeSpan(0, 0, m_Time.Minute Mod 5, m_Time.Second, m_Time.Millisecond))
         ElseIf TimeInterval = TimeIntervals.Minute10 Then
-            m_Time.Subtract(New TimeSpan(0, 0, m_Time.Minute Mod 10, m_Time.Second, m_Time.Millisecond))
+            m_Time = m_Time.Subtract(New TimeSpan(0, 0, m_Time.Minute Mod 10, m_Time.Second, m_Time.Millisecond))
         ElseIf TimeInterval = TimeIntervals.Minute15 Then
-            m_Time.Subtract(New TimeSpan(0, 0, m_Time.Minute Mod 15, m_Time.Second, m_Time.Millisecond))
+            m_Time = m_Time.Subtract(New TimeSpan(0, 0, m_Time.Minute Mod 15, m_Time.Second, m_Time.Millisecond))
         ElseIf TimeInterval = TimeIntervals.Minute30 Then
-            m_Time.Subtract(New TimeSpan(0, 0, m_Time.Minute Mod 30, m_Time.Second, m_Time.Millisecond))
+            m_Time = m_Time.Subtract(New TimeSpan(0, 0, m_Time.Minute Mod 30, m_Time.Second, m_Time.Millisecond))
         ElseIf TimeInterval = TimeIntervals.Hour Then
-            m_Time.Subtract(New TimeSpan(0, 0, m_Time.Minute, m_Time.Second, m_Time.Millisecond))
+            m_Time = m_Time.Subtract(New TimeSpan(0, 0, m_Time.Minute, m_Time.Second, m_Time.Millisecond))
         ElseIf TimeInterval = TimeIntervals.Hour4 Then
-            m_Time.Subtract(New TimeSpan(0, m_Time.Hour Mod 4, m_Time.Minute, m_Time.Second, m_Time.Millisecond))
+            m_Time = m_Time.Subtract(New TimeSpan(0, m_Time.Hour Mod 4, m_Time.Minute, m_Time.Second, m_Time.Millisecond))
         ElseIf TimeInterval = TimeIntervals.Day Then
-            m_Time.Subtract(New TimeSpan(0, m_Time.Hour, m_Time.Minute, m_Time.Second, m_Time.Millisecond))
+            m_Time = m_Time.Subtract(New TimeSpan(0, m_Time.Hour, m_Time.Minute, m_Time.Second, m_Time.Millisecond))
         ElseIf TimeInterval = TimeIntervals.Week Then
-            m_Time.Subtract(New TimeSpan(m_Time.Day Mod 7, m_Time.Hour, m_Time.Minute, m_Time.Second, m_Time.Millisecond))
+            m_Time = m_Time.Subtract(New TimeSpan((m_Time.DayOfWeek + 6) Mod 7, m_Time.Hour, m_Time.Minute, m_Time.Second, m_Time.Millisecond))
         ElseIf TimeInterval = TimeIntervals.Month Then
-            m_Time.Subtract(New TimeSpan(m_Time.Day, m_Time.Hour, m_Time.Minute, m_Time.Second, m_Time.Millisecond))
+            m_Time = m_Time.Subtract(New TimeSpan(m_Time.Day - 1, m_Time.Hour, m_Time.Minute, m_Time.Second, m_Time.Millisecond))
         ElseIf TimeInterval = TimeIntervals.Quarter Then
             days = 0
             intMonth = 0
             start = (m_Time.Month - 1) - ((m_Time.Month - 1) Mod 3)
             finish = m_Time.Month - 1
-            For intMonth = start To finish
+            For intMonth = start To finish - 1
                 days += DateTime.DaysInMonth(m_Time.Year, 1 + intMonth)
             Next
-            m_Time.Subtract(New TimeSpan(m_Time.Day, m_Time.Hour, m_Time.Minute, m_Time.Second, m_Time.Millisecond))
+            m_Time = m_Time.Subtract(New TimeSpan(days + m_Time.Day - 1, m_Time.Hour, m_Time.Minute, m_Time.Second, m_Time.Millisecond))
         ElseIf TimeInterval = TimeIntervals.Year Then
-            m_Time.Subtract(New TimeSpan(m_Time.DayOfYear, m_Time.Hour, m_Time.Minute, m_Time.Second, m_Time.Millisecond))
+            m_Time = m_Time.Subtract(New TimeSpan(m_Time.DayOfYear - 1, m_Time.Hour, m_Time.Minute, m_Time.Second, m_Time.Millisecond))
         End If
     End Sub
 

@@ -51,10 +51,10 @@ Public Class DataStorageTests
 
         Dim Stored As RecordSet = Storage.QueryData("NYSE", "IBM", TimeIntervals.Day)
         Assert.Equal(TimeIntervals.Day, Stored.TimeInterval)
-        Assert.Equal(New Date(2024, 1, 3, 10, 0, 0), Stored(0).Time)
+        Assert.Equal(New Date(2024, 1, 3), Stored(0).Time)
         Assert.Equal(New Double() {1, 2, 0.5, 3.25, 300, 7},
                      New Double() {Stored(0).Open, Stored(0).High, Stored(0).Low, Stored(0).Close, Stored(0).Volume, Stored(0).OpenInterest})
-        Assert.Equal(New Date(2024, 1, 1, 10, 0, 0), Stored(2).Time)
+        Assert.Equal(New Date(2024, 1, 1), Stored(2).Time)
         Assert.Null(Storage.QueryData("nyse", "xyz", TimeIntervals.Day))
         Assert.True(Storage.Remove("LSE", "BP", TimeIntervals.Minute))
         Assert.Equal(New String() {"NYSE"}, Storage.GetMarkets())
@@ -108,7 +108,7 @@ Public Class DataStorageTests
         Assert.True(Storage.Connect(Server, "Quotes", True, "quotes.mdf"))
         Assert.True(Storage.Add("m", "t", TimeIntervals.Day, Bar(1)))
         Assert.True(Storage.Add("m", "t", TimeIntervals.Day, Bar(2)))
-        Assert.Equal(New Date(2024, 1, 2, 10, 0, 0), Storage.QueryData("M", "T", TimeIntervals.Day)(0).Time)
+        Assert.Equal(New Date(2024, 1, 2), Storage.QueryData("M", "T", TimeIntervals.Day)(0).Time)
         Assert.True(New DataStorage().Connect(Server, "Quotes", False, "quotes.mdf"))
     End Sub
 

@@ -87,4 +87,16 @@ Public Class RecordSetTests
         Assert.Equal(2, Updates)
     End Sub
 
+    <Fact>
+    Public Sub ABarIsStampedWithTheStartOfItsInterval()
+        ' Wednesday 15 May 2024, 10:37:42; weeks start on Monday.
+        Dim Intervals() As TimeIntervals = {TimeIntervals.Minute5, TimeIntervals.Day, TimeIntervals.Week, TimeIntervals.Month, TimeIntervals.Quarter, TimeIntervals.Year}
+        Dim Starts() As Date = {New Date(2024, 5, 15, 10, 35, 0), New Date(2024, 5, 15), New Date(2024, 5, 13), New Date(2024, 5, 1), New Date(2024, 4, 1), New Date(2024, 1, 1)}
+        For Index As Integer = 0 To Intervals.Length - 1
+            Dim Bars As New RecordSet("M", "T", CStr(CInt(Intervals(Index))))
+            Bars.Add(New BririLor.Record(New Date(2024, 5, 15, 10, 37, 42), 1, 2, 0.5, 1.5))
+            Assert.Equal(Starts(Index), Bars(0).Time)
+        Next
+    End Sub
+
 End Class
