@@ -41,7 +41,7 @@ Option Strict On
     ''' pair leaves the object unlocked for the caller.
     ''' </summary>
     <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Always)> Public Overridable Sub Lock()
-        m_State = States.Locked
+        If m_State = States.Unlocked Then m_State = States.Locked
     End Sub
 
     <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Always)> Public Overridable Sub Unlock()
