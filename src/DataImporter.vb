@@ -16,6 +16,7 @@ Public Class DataImporter
         For Each Field In Fields
             ValueOrder = Field.Split(New Char() {"="c})
             If ValueOrder.Length = 2 Then
+                ValueOrder(0) = ValueOrder(0).Trim()
                 If (ValueOrder(0) = "Date") Or _
                 (ValueOrder(0) = "Time") Or _
                 (ValueOrder(0) = "DateTime") Or _
@@ -51,44 +52,47 @@ Public Class DataImporter
         ParseFormatString(Format, Fields, FormatOrder)
 
         Records.Lock()
-        Records.RemoveAll()
+        Try
+            Records.RemoveAll()
 
-        ' Parse the records.
-        RecordLine = String.Empty
-        SkipFirstLines = CInt(IIf((Fields("SkipFirstLines") Is Nothing), 0, Convert.ToInt32(Fields("SkipFirstLines"))))
-        FieldSeparator = CChar(IIf((Fields("Separator") Is Nothing), ",", Convert.ToChar(Fields("Separator"))))
+            ' Parse the records.
+            RecordLine = String.Empty
+            SkipFirstLines = CInt(IIf((Fields("SkipFirstLines") Is Nothing), 0, Convert.ToInt32(Fields("SkipFirstLines"))))
+            FieldSeparator = CChar(IIf((Fields("Separator") Is Nothing), ",", Convert.ToChar(Fields("Separator"))))
 
-        For Index = 0 To SkipFirstLines - 1
-            RecordLine = Reader.ReadLine()
-        Next Index
-
-        RecordLine = Reader.ReadLine()
-        While RecordLine IsNot Nothing
-            RecordFields = RecordLine.Split(New Char() {FieldSeparator})
-
-            Record = New Record()
-            Record.Lock()
-
-            If FormatOrder("DateTime") IsNot Nothing Then
-                Record.Time = Date.ParseExact(RecordFields(FormatOrder("DateTime")).Trim(), Fields("DateTimeFormat"), CultureInfo.InvariantCulture)
-            ElseIf ((FormatOrder("Date") IsNot Nothing) And (FormatOrder("Time") IsNot Nothing)) Then
-                Record.Time = Date.ParseExact(RecordFields(FormatOrder("Date")).Trim() + RecordFields(FormatOrder("Time")).Trim(), Fields("DateTimeFormat"), CultureInfo.InvariantCulture)
-            End If
-            Record.Open = Double.Parse(RecordFields(CInt(FormatOrder("Open"))).Trim(), CultureInfo.InvariantCulture)
-            Record.High = Double.Parse(RecordFields(CInt(FormatOrder("High"))).Trim(), CultureInfo.InvariantCulture)
-            Record.Low = Double.Parse(RecordFields(CInt(FormatOrder("Low"))).Trim(), CultureInfo.InvariantCulture)
-            Record.Close = Double.Parse(RecordFields(CInt(FormatOrder("Close"))).Trim(), CultureInfo.InvariantCulture)
-            Record.Volume = Double.Parse(RecordFields(CInt(FormatOrder("Volume"))).Trim(), CultureInfo.InvariantCulture)
-            Record.OpenInterest = -1
-
-            Records.InsertRecord(Record)
-            Record.Unlock()
+            For Index = 0 To SkipFirstLines - 1
+                RecordLine = Reader.ReadLine()
+            Next Index
 
             RecordLine = Reader.ReadLine()
-        End While
+            While RecordLine IsNot Nothing
+                RecordFields = RecordLine.Split(New Char() {FieldSeparator})
 
-        Records.Unlock()
-        Reader.Close()
+                Record = New Record()
+                Record.Lock()
+
+                If FormatOrder("DateTime") IsNot Nothing Then
+                    Record.Time = Date.ParseExact(RecordFields(FormatOrder("DateTime")).Trim(), Fields("DateTimeFormat"), CultureInfo.InvariantCulture)
+                ElseIf ((FormatOrder("Date") IsNot Nothing) And (FormatOrder("Time") IsNot Nothing)) Then
+                    Record.Time = Date.ParseExact(RecordFields(FormatOrder("Date")).Trim() + RecordFields(FormatOrder("Time")).Trim(), Fields("DateTimeFormat"), CultureInfo.InvariantCulture)
+                End If
+                If FormatOrder("Open") IsNot Nothing Then Record.Open = Double.Parse(RecordFields(CInt(FormatOrder("Open"))).Trim(), CultureInfo.InvariantCulture)
+                If FormatOrder("High") IsNot Nothing Then Record.High = Double.Parse(RecordFields(CInt(FormatOrder("High"))).Trim(), CultureInfo.InvariantCulture)
+                If FormatOrder("Low") IsNot Nothing Then Record.Low = Double.Parse(RecordFields(CInt(FormatOrder("Low"))).Trim(), CultureInfo.InvariantCulture)
+                If FormatOrder("Close") IsNot Nothing Then Record.Close = Double.Parse(RecordFields(CInt(FormatOrder("Close"))).Trim(), CultureInfo.InvariantCulture)
+                If FormatOrder("Volume") IsNot Nothing Then Record.Volume = Double.Parse(RecordFields(CInt(FormatOrder("Volume"))).Trim(), CultureInfo.InvariantCulture)
+                If FormatOrder("OpenInterest") IsNot Nothing Then Record.OpenInterest = Double.Parse(RecordFields(CInt(FormatOrder("OpenInterest"))).Trim(), CultureInfo.InvariantCulture)
+
+                Records.InsertRecord(Record)
+                Record.Unlock()
+
+                RecordLine = Reader.ReadLine()
+            End While
+
+        Finally
+            Records.Unlock()
+            Reader.Close()
+        End Try
 
         Return True
 
@@ -121,7 +125,7 @@ Public Class DataImporter
             Dim FieldName As String
             Dim Record As Record
             Dim Records As RecordSet
-            Dim Reader As StreamReader
+            Dim Reader As StreamReader = Nothing
             Dim DateValue As String
             Dim TimeFormat As String
 
@@ -185,6 +189,11 @@ Public Class DataImporter
 
                 RecordLine = Reader.ReadLine()
                 While RecordLine IsNot Nothing
+                    ' A blank line, such as one at the end of the file, holds no bar.
+                    If RecordLine.Trim().Length = 0 Then
+                        RecordLine = Reader.ReadLine()
+                        Continue While
+                    End If
                     RecordFields = RecordLine.Split(New Char() {","c})
 
                     Record = New Record()
@@ -217,6 +226,8 @@ Public Class DataImporter
                 Return Records
 
             Catch
+            Finally
+                If Reader IsNot Nothing Then Reader.Close()
             End Try
 
             Return Nothing

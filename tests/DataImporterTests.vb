@@ -26,7 +26,8 @@ Public Class DataImporterTests
     Public Sub ReadsADateLayoutHeader()
         Dim Path As String = WriteFile("<DTYYYYMMDD>,<OPEN>,<HIGH>,<LOW>,<CLOSE>,<VOLUME>",
                                        "20240105,1,2,0.5,1.5,300",
-                                       "20240104,1,2,0.5,1.25,200")
+                                       "20240104,1,2,0.5,1.25,200",
+                                       "")
         Dim Bars As RecordSet = DataImporter.ASCII.Import(Path, "M", "T", TimeIntervals.Day)
         Assert.Equal(New Date(2024, 1, 5), Bars(0).Time)
         Assert.Equal(New Date(2024, 1, 4), Bars(1).Time)
@@ -37,7 +38,10 @@ Public Class DataImporterTests
     <Fact>
     Public Sub GivesNothingForAMissingFileOrOneWithoutAHeader()
         Assert.Null(DataImporter.ASCII.Import(IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString()), "M", "T", TimeIntervals.Day))
-        Assert.Null(DataImporter.ASCII.Import(WriteFile("20240105,1,2,0.5,1.5,300"), "M", "T", TimeIntervals.Day))
+        Dim Path As String = WriteFile("20240105,1,2,0.5,1.5,300")
+        Assert.Null(DataImporter.ASCII.Import(Path, "M", "T", TimeIntervals.Day))
+        ' The file is closed again: it can be opened for writing with no sharing.
+        Call New IO.FileStream(Path, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None).Dispose()
     End Sub
 
 End Class
