@@ -76,9 +76,10 @@ Public Class DataServer
 
                 Url = String.Format("http://charts-d.quote.com:443/1029313322656?User={3}&Pswd={4}&DataType=DATA&Symbol={0}:{1}&Interval={2}", Market, Ticker, LycosResolution, User, Password)
                 ResultStream = DownloadFile(Url)
-                DataImporter.ImportText(ResultStream, "SkipFirstLines=1;Separator=,;DateTimeFormat=yyMMddHHmm;Date=0;Time=1;Open=2;High=3;Low=4;Close=5;Volume=6", Records)
+                If Not DataImporter.ImportText(ResultStream, "SkipFirstLines=1;Separator=,;DateTimeFormat=yyMMddHHmm;Date=0;Time=1;Open=2;High=3;Low=4;Close=5;Volume=6", Records) Then Return Nothing
 
             Catch
+                Return Nothing
             End Try
 
             Return Records
@@ -155,9 +156,10 @@ Public Class DataServer
                 DateEnd = System.DateTime.Now
                 Url = String.Format("http://chart.yahoo.com/table.csv?a={2}&b={3}&c={4}&d={5}&e={6}&f={7}&s={0}&g={1}&ignore=.csv", Ticker, Style, DateStart.Month, DateStart.Day, DateStart.Year, DateEnd.Month, DateEnd.Day, DateEnd.Year)
                 ResultStream = DownloadFile(Url)
-                DataImporter.ImportText(ResultStream, "SkipFirstLines=1;Separator=,;DateTimeFormat=d-MMM-yy;DateTime=0;Open=1;High=2;Low=3;Close=4;Volume=5", Records)
+                If Not DataImporter.ImportText(ResultStream, "SkipFirstLines=1;Separator=,;DateTimeFormat=d-MMM-yy;DateTime=0;Open=1;High=2;Low=3;Close=4;Volume=5", Records) Then Return Nothing
 
             Catch
+                Return Nothing
             End Try
 
             Return Records
@@ -236,9 +238,10 @@ Public Class DataServer
                 End If
 
                 ResultStream = DownloadFile(Url)
-                DataImporter.ImportText(ResultStream, Format, Records)
+                If Not DataImporter.ImportText(ResultStream, Format, Records) Then Return Nothing
 
             Catch
+                Return Nothing
             End Try
 
             Return Records

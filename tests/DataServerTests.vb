@@ -74,9 +74,10 @@ Public Class DataServerTests
     Public Sub RefusedIntervalsAndUnknownTickers()
         Assert.Null(DataServer.Yahoo.QueryData("NYSE", "DAILY", TimeIntervals.Minute))
         Assert.Null(DataServer.Msn.QueryData("NYSE", "DAILY", TimeIntervals.Minute))
-        Assert.Equal(0, DataServer.Yahoo.QueryData("NYSE", "NONE", TimeIntervals.Day).Count)
-        Assert.Equal(0, DataServer.Msn.QueryData("NYSE", "NONE", TimeIntervals.Day).Count)
-        Assert.Equal(0, DataServer.Lycos.QueryData("NYSE", "NONE", TimeIntervals.Day).Count)
+        ' A failed download gives Nothing, not an empty set.
+        Assert.Null(DataServer.Yahoo.QueryData("NYSE", "NONE", TimeIntervals.Day))
+        Assert.Null(DataServer.Msn.QueryData("NYSE", "NONE", TimeIntervals.Day))
+        Assert.Null(DataServer.Lycos.QueryData("NYSE", "NONE", TimeIntervals.Day))
     End Sub
 
 End Class
