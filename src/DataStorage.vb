@@ -46,7 +46,7 @@ Public Class DataStorage
     End Property
 
     ''' <summary>
-    ''' xTime is TEXT in the fixed 12-digit yyyyMMddHHmm form, so text order equals time order.
+    ''' xTime is text in the fixed 12-digit yyyyMMddHHmm form, so text order equals time order.
     ''' ORDER BY xTime and the &gt;= / &lt;= range delete depend on that width and layout.
     ''' </summary>
     Private ReadOnly Property SqlCreateTable(ByVal System As Boolean) As String
@@ -61,11 +61,11 @@ Public Class DataStorage
                     Return "CREATE TABLE Data([xKey] INT, [xTime] TEXT, [xOpen] FLOAT, [xHigh] FLOAT, [xLow] FLOAT, [xClose] FLOAT, [xVolume] FLOAT, [xOpenInterest] FLOAT)"
                 End If
             Else
-                ' SQL database
+                ' SQL database: VARCHAR, since SQL Server neither sorts, compares nor indexes TEXT
                 If System Then
-                    Return "CREATE TABLE System([xKey] INT, [xMarket] TEXT, [xTicker] TEXT, [xTime] TEXT)"
+                    Return "CREATE TABLE System([xKey] INT, [xMarket] VARCHAR(255), [xTicker] VARCHAR(255), [xTime] VARCHAR(255))"
                 Else
-                    Return "CREATE TABLE Data([xKey] INT, [xTime] TEXT, [xOpen] FLOAT, [xHigh] FLOAT, [xLow] FLOAT, [xClose] FLOAT, [xVolume] FLOAT, [xOpenInterest] FLOAT)"
+                    Return "CREATE TABLE Data([xKey] INT, [xTime] VARCHAR(255), [xOpen] FLOAT, [xHigh] FLOAT, [xLow] FLOAT, [xClose] FLOAT, [xVolume] FLOAT, [xOpenInterest] FLOAT)"
                 End If
             End If
         End Get
