@@ -516,6 +516,7 @@ Public Class DataStorage
                         Connection.Open()
                     End If
 
+                    If Command IsNot Nothing Then Command.Dispose()
                     Command = New OleDbCommand _
                         (String.Format(SqlInsertRecord(False), New Object() _
                         {
@@ -631,8 +632,10 @@ Public Class DataStorage
                 Connection.Open()
             End If
             For Each Key In Keys
+                If Command IsNot Nothing Then Command.Dispose()
                 Command = New OleDbCommand(SqlDelete(True, Key), Connection)
                 Command.ExecuteNonQuery()
+                Command.Dispose()
                 Command = New OleDbCommand(SqlDelete(False, Key), Connection)
                 Command.ExecuteNonQuery()
             Next
