@@ -126,8 +126,9 @@ Public Class IndicatorSet
 
 	'	Combine indicators described in two sets together
 	Public Overloads Sub Add(ByVal Indicators As IndicatorSet)
-		' Indicators are added by reference, not cloned.
-		For Each Indicator As Indicator In Indicators.m_Indicators
+		' Indicators are added by reference, not cloned. A copy of the list is walked, so a set
+		' can be added to itself.
+		For Each Indicator As Indicator In Indicators.m_Indicators.ToArray()
 			Me.InsertIndicator(Indicator)
 		Next
 		Me.SafeUpdate()

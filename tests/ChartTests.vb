@@ -193,11 +193,14 @@ Public Class ChartTests
         Chart.Indicators.Add(New Indicator.Line())
         Average.Period = 3
         Chart.Indicators.RemoveAt(0)
+        ' A set added to itself holds its indicators twice.
+        Chart.Indicators.Add(Chart.Indicators)
+        Assert.Equal(2, Chart.Indicators.Count)
         Chart.Indicators.RemoveAll()
-        Assert.Equal(5, Updates)
+        Assert.Equal(6, Updates)
         ' A removed indicator no longer reaches the chart.
         Average.Period = 4
-        Assert.Equal(5, Updates)
+        Assert.Equal(6, Updates)
     End Sub
 
     <Fact>
