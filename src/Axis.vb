@@ -77,7 +77,7 @@
   ''' Fills Values with evenly spaced label values that fit the chart height.
   ''' </summary>
   Private Sub ComputeYValues(ByRef Graphics As System.Drawing.Graphics, ByRef Values As System.Collections.ArrayList)
-    Dim Labels, Index As Integer
+    Dim Labels As Integer, Index As Long
     Dim Value, Step1, Step2, Y As Double
     Dim ValueSize, ValueStep As Single
 
@@ -99,7 +99,7 @@
       Step1 = 5.0#
     Else
       Step1 = 0.0001
-      ' The range divided by 0.0001 must fit in an Integer.
+      ' The range divided by 0.0001 must fit in a Long.
       Index = (m_YMaximum - m_DataMinimum) / Step1
       ' Grow the step until the range holds no more than Labels steps.
       Do While Labels < Index

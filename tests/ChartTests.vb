@@ -152,6 +152,9 @@ Public Class ChartTests
             Change()
             Assert.True(Differs(Before, Chart.SaveToBitmap(300, 200)))
         Next
+        ' A price range wider than 214,748 still gets its labels.
+        Chart.Records.Add(New BririLor.Record(New Date(2024, 3, 1), 500000, 500000, 500000, 500000))
+        Assert.NotNull(Chart.SaveToBitmap(300, 200))
     End Sub
 
     <Fact>
