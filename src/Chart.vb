@@ -1125,6 +1125,7 @@ Public NotInheritable Class Chart
         Graphics = Graphics.FromImage(Image)
         ' Width - 1 and Height - 1 keep the right and bottom edges inside the bitmap.
         Draw(Graphics, New RectangleF(0, 0, Width - 1, Height - 1))
+        Graphics.Dispose()
         Return Image
     End Function
 
@@ -1147,6 +1148,8 @@ Public NotInheritable Class Chart
             Return True
         Catch
             Return False
+        Finally
+            Image.Dispose()
         End Try
     End Function
 

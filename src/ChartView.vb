@@ -28,13 +28,15 @@ Public NotInheritable Class ChartView
         Autorefresh = m_Autorefresh
         m_Autorefresh = False
 
-        ' Allocate the screenshot bitmap.
+        ' Allocate the screenshot bitmap, releasing the previous one.
+        If m_Screenshot IsNot Nothing Then m_Screenshot.Dispose()
         m_Screenshot = New Bitmap(Width, Height)
         ' Get the Graphics object from the Bitmap.
         Dim m_Graphics As Graphics = Graphics.FromImage(m_Screenshot)
 
         ' Draw the chart.
         m_Chart.Draw(m_Graphics, New RectangleF(0, 0, Width - 1, Height - 1))
+        m_Graphics.Dispose()
         m_NeedRebuild = False
 
         m_Autorefresh = Autorefresh
