@@ -220,7 +220,6 @@ Public Class DataImporter
                     RecordLine = Reader.ReadLine()
                 End While
 
-                Reader.Close()
                 Records.Unlock()
 
                 Return Records
