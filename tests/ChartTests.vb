@@ -3,7 +3,7 @@ Imports System.Drawing.Imaging
 Imports System.Windows.Forms
 Imports Xunit
 
-' Jobs 1 to 7: the chart, its view, export, presets, legend, axis, indicators and registration.
+' The chart, its view, export, presets, legend, axis, indicators and registration.
 Public Class ChartTests
 
     Private Shared ReadOnly Trend As Color = Color.FromArgb(255, 0, 255)

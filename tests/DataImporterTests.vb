@@ -1,6 +1,6 @@
 Imports Xunit
 
-' Job 9: import of a CnC ASCII file.
+' Import of a CnC ASCII file.
 Public Class DataImporterTests
 
     Private Shared Function WriteFile(ByVal ParamArray Lines() As String) As String

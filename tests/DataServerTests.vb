@@ -2,7 +2,7 @@ Imports System.Collections.Generic
 Imports System.Net
 Imports Xunit
 
-' Jobs 10 to 12: quotes from Lycos, Yahoo and MSN, served here by the quote-server stand-in that
+' Quotes from Lycos, Yahoo and MSN, served here by the quote-server stand-in that
 ' WebClient reaches as its web proxy.
 Public Class DataServerTests
 

@@ -1,7 +1,7 @@
 Imports System.Data.OleDb
 Imports Xunit
 
-' Jobs 13 and 14: bars kept in an Access file and on SQL Server, here through the OLE DB stand-in.
+' Bars kept in an Access file and on SQL Server, here through the OLE DB stand-in.
 Public Class DataStorageTests
 
     Private Shared Function TempPath(ByVal Extension As String) As String

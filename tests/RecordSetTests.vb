@@ -2,7 +2,7 @@ Imports Xunit
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-' Job 8: price bars.
+' Price bars.
 Public Class RecordSetTests
 
     Private Shared Function Bar(ByVal Day As Integer, Optional ByVal Close As Double = 1.5) As BririLor.Record
