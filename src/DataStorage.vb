@@ -25,7 +25,7 @@ Public Class DataStorage
     <EditorBrowsableAttribute(EditorBrowsableState.Never)> _
     Private m_Connection As OleDbConnection
     <EditorBrowsableAttribute(EditorBrowsableState.Never)> _
-    Private s_VIPIDJet As String = "Microsoft.Jet.OLEDB" ' VIP ID for MDB/ACCDB
+    Private s_ProviderJet As String = "Microsoft.Jet.OLEDB" ' Provider of MDB/ACCDB
 
 #End Region
 
@@ -53,7 +53,7 @@ Public Class DataStorage
         Get
             ' IndexOf = 0 means the provider name begins with the Jet prefix. The property reads
             ' Connection, so a connection must be set before any SQL text is built.
-            If Connection.Provider.IndexOf(s_VIPIDJet) = 0 Then
+            If Connection.Provider.IndexOf(s_ProviderJet) = 0 Then
                 ' MDB/ACCDB database
                 If System Then
                     Return "CREATE TABLE System([xKey] INT, [xMarket] TEXT, [xTicker] TEXT, [xTime] TEXT)"
@@ -77,7 +77,7 @@ Public Class DataStorage
     ''' </summary>
     Private ReadOnly Property SqlCreateIndex(ByVal System As Boolean, ByVal Time As Boolean) As String
         Get
-            If Connection.Provider.IndexOf(s_VIPIDJet) = 0 Then
+            If Connection.Provider.IndexOf(s_ProviderJet) = 0 Then
                 ' MDB/ACCDB database
                 If System Then
                     Return "CREATE UNIQUE INDEX xKeySystem ON System(xKey)"
@@ -107,7 +107,7 @@ Public Class DataStorage
     ''' </summary>
     Private ReadOnly Property SqlRecordExist(ByVal System As Boolean) As String
         Get
-            If Connection.Provider.IndexOf(s_VIPIDJet) = 0 Then
+            If Connection.Provider.IndexOf(s_ProviderJet) = 0 Then
                 ' MDB/ACCDB database
                 If System Then
                     Return "SELECT * FROM System WHERE (xMarket = '{0}') AND (xTicker = '{1}') AND (xTime = '{2}')"
@@ -131,7 +131,7 @@ Public Class DataStorage
     ''' </summary>
     Private ReadOnly Property SqlInsertRecord(ByVal System As Boolean) As String
         Get
-            If Connection.Provider.IndexOf(s_VIPIDJet) = 0 Then
+            If Connection.Provider.IndexOf(s_ProviderJet) = 0 Then
                 ' MDB/ACCDB database
                 If System Then
                     Return "INSERT INTO System VALUES ({0}, '{1}', '{2}', '{3}')"
@@ -156,7 +156,7 @@ Public Class DataStorage
     ''' </summary>
     Private ReadOnly Property SqlQuery(ByVal Key As Integer) As String
         Get
-            If Connection.Provider.IndexOf(s_VIPIDJet) = 0 Then
+            If Connection.Provider.IndexOf(s_ProviderJet) = 0 Then
                 ' MDB/ACCDB database
                 Return "SELECT * FROM Data WHERE xKey = " & Key.ToString("G", CultureInfo.InvariantCulture) & " ORDER BY xTime DESC"
             Else
@@ -167,7 +167,7 @@ Public Class DataStorage
     End Property
     Private ReadOnly Property SqlRemoveRecord(ByVal Key As Integer, ByVal Time As Date) As String
         Get
-            If Connection.Provider.IndexOf(s_VIPIDJet) = 0 Then
+            If Connection.Provider.IndexOf(s_ProviderJet) = 0 Then
                 ' MDB/ACCDB database
                 Return "DELETE FROM Data WHERE (xKey = " & Key.ToString("G", CultureInfo.InvariantCulture) & ") AND (xTime = '" & TimeToString(Time) & "')"
             Else
@@ -182,7 +182,7 @@ Public Class DataStorage
     ''' </summary>
     Private ReadOnly Property SqlRemoveRecords(ByVal Key As Integer, ByVal TimeStart As Date, ByVal TimeEnd As Date) As String
         Get
-            If Connection.Provider.IndexOf(s_VIPIDJet) = 0 Then
+            If Connection.Provider.IndexOf(s_ProviderJet) = 0 Then
                 ' MDB/ACCDB database
                 Return "DELETE FROM Data WHERE (xKey = " & Key.ToString("G", CultureInfo.InvariantCulture) & ") AND (xTime >= '" & TimeToString(TimeStart) & "') AND (xTime <= '" & TimeToString(TimeEnd) & "')"
             Else
@@ -201,7 +201,7 @@ Public Class DataStorage
             Market = Replace(Market, "'", "''")
             Ticker = Replace(Ticker, "'", "''")
             Time = Replace(Time, "'", "''")
-            If Connection.Provider.IndexOf(s_VIPIDJet) = 0 Then
+            If Connection.Provider.IndexOf(s_ProviderJet) = 0 Then
                 ' MDB/ACCDB database
                 If Market = "" Then Return "SELECT * FROM System"
                 If Ticker = "" Then Return "SELECT * FROM System WHERE (xMarket = '" & Market & "')"
@@ -222,7 +222,7 @@ Public Class DataStorage
     ''' </summary>
     Private ReadOnly Property SqlDelete(ByVal System As Boolean, ByVal Key As Integer) As String
         Get
-            If Connection.Provider.IndexOf(s_VIPIDJet) = 0 Then
+            If Connection.Provider.IndexOf(s_ProviderJet) = 0 Then
                 ' MDB/ACCDB database
                 If System Then
                     Return "DELETE FROM System WHERE (xKey = " & Key.ToString("G", CultureInfo.InvariantCulture) & ")"
