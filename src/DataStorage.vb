@@ -666,7 +666,7 @@ Public Class DataStorage
     ''' fields 0 to 2, so a market or ticker containing a comma shifts those fields. Unlike the
     ''' other helpers, Finally always closes the connection, whatever its state on entry.
     ''' </summary>
-    Friend Function GetAvailablePassports() As String()
+    Friend Function GetAvailableCodes() As String()
         If Not IsValid() Then Return Nothing
 
         Dim Adapter As OleDbDataAdapter = Nothing
@@ -1084,7 +1084,7 @@ Public Class DataStorage
             Dim i As Integer
             Dim j As Integer
 
-            Dim Codes() As String = GetAvailablePassports()
+            Dim Codes() As String = GetAvailableCodes()
             If Codes Is Nothing Then Return Nothing
             If Codes.Length < 1 Then Return Nothing
 
@@ -1132,7 +1132,7 @@ Public Class DataStorage
             Dim i As Integer
             Dim j As Integer
 
-            Dim Codes() As String = GetAvailablePassports()
+            Dim Codes() As String = GetAvailableCodes()
             If Codes Is Nothing Then Return Nothing
             If Codes.Length < 1 Then Return Nothing
 
@@ -1183,7 +1183,7 @@ Public Class DataStorage
         Try
             Dim i As Integer
 
-            Dim Codes() As String = GetAvailablePassports()
+            Dim Codes() As String = GetAvailableCodes()
             If Codes Is Nothing Then Return Nothing
             If Codes.Length < 1 Then Return Nothing
 
