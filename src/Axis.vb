@@ -5,7 +5,7 @@
   <System.ComponentModel.EditorBrowsable(System.ComponentModel.EditorBrowsableState.Never)> Private m_Parent As Chart
   <System.ComponentModel.EditorBrowsable(System.ComponentModel.EditorBrowsableState.Never)> Private m_Style As Axis.Styles
   <System.ComponentModel.EditorBrowsable(System.ComponentModel.EditorBrowsableState.Never)> Private m_Grid As Axis.Grids
-  <System.ComponentModel.EditorBrowsable(System.ComponentModel.EditorBrowsableState.Never)> Private m_Special As Boolean
+  <System.ComponentModel.EditorBrowsable(System.ComponentModel.EditorBrowsableState.Never)> Private m_ShowDataLabels As Boolean
   <System.ComponentModel.EditorBrowsable(System.ComponentModel.EditorBrowsableState.Never)> Private m_TickSize As Single
   <System.ComponentModel.EditorBrowsable(System.ComponentModel.EditorBrowsableState.Never)> Private m_DataMinimum As Double
   <System.ComponentModel.EditorBrowsable(System.ComponentModel.EditorBrowsableState.Never)> Private m_DataMaximum As Double
@@ -22,7 +22,7 @@
     m_Parent = Nothing
     m_Style = Axis.Styles.Both
     m_Grid = Axis.Grids.Both
-    m_Special = True
+    m_ShowDataLabels = True
     m_TickSize = 5
     m_DataMinimum = 0.0#
     m_DataMaximum = 0.0#
@@ -78,7 +78,7 @@
   ''' </summary>
   Private Sub ComputeYValues(ByRef Graphics As System.Drawing.Graphics, ByRef Values As System.Collections.ArrayList)
     Dim Labels As Integer, Index As Long
-    Dim Value, Step1, Step2, Y As Double
+    Dim Step1, Step2, Y As Double
     Dim ValueSize, ValueStep As Single
 
     ' Clear values
@@ -172,7 +172,7 @@
 
   Private Sub DrawYAxis(ByRef Graphics As System.Drawing.Graphics)
     Dim Values As System.Collections.ArrayList
-    Dim Value, Y, X, FontHeight, FontWidth, VX, VY, VH, VW As Single
+    Dim Y, FontHeight, FontWidth, VX, VY, VH, VW As Single
     Dim V As Double
     Dim Brush As System.Drawing.Drawing2D.HatchBrush
     Dim Pen As System.Drawing.Pen
@@ -180,7 +180,6 @@
     Dim Index As Integer
     Dim Text As String
     Dim TextSize As System.Drawing.SizeF
-    Dim RectangleF As System.Drawing.RectangleF
 
     ' Compute labels
     Values = New System.Collections.ArrayList
@@ -217,7 +216,6 @@
       Text = FormatValue(V)
       TextSize = Graphics.MeasureString(Text, m_Parent.Font)
       FontWidth = TextSize.Width
-      TextSize = Graphics.MeasureString(Text, m_Parent.Font)
       FontHeight = TextSize.Height
 
       ' Draw text
@@ -225,8 +223,8 @@
       If m_Style = Axis.Styles.Right Or m_Style = Axis.Styles.Both Then Graphics.DrawString(Text, m_Parent.Font, m_Parent.FontBrush, m_Parent.Rectangle.Right + (m_TickSize + m_Parent.Border + 0.5# * FontWidth), Y, StringFormat)
     Next Index
 
-    ' Check if special is disabled
-    If Not m_Special Then Exit Sub
+    ' Check if the data labels are hidden
+    If Not m_ShowDataLabels Then Exit Sub
 
     ' Draw S/R line
     If m_Style = Axis.Styles.Left Or m_Style = Axis.Styles.Both Then
@@ -240,7 +238,6 @@
       Text = FormatValue(m_DataLeft)
       TextSize = Graphics.MeasureString(Text, m_Parent.Font)
       FontWidth = TextSize.Width
-      TextSize = Graphics.MeasureString(Text, m_Parent.Font)
       FontHeight = TextSize.Height
 
       ' Compute rectangle coordinates
@@ -267,7 +264,6 @@
       Text = FormatValue(m_DataRight)
       TextSize = Graphics.MeasureString(Text, m_Parent.Font)
       FontWidth = TextSize.Width
-      TextSize = Graphics.MeasureString(Text, m_Parent.Font)
       FontHeight = TextSize.Height
 
       ' Compute rectangle coordinates
@@ -410,10 +406,10 @@
 
   Public Property ShowDataLabels() As Boolean
     Get
-      Return m_Special
+      Return m_ShowDataLabels
     End Get
     Set(ByVal Value As Boolean)
-      m_Special = Value
+      m_ShowDataLabels = Value
       SafeUpdate()
     End Set
   End Property
