@@ -429,7 +429,6 @@ Public NotInheritable Class Chart
 
     Friend Sub DrawIndicatorLine(ByRef Indicator As Indicator.Line, ByRef Graphics As Graphics)
         Dim Index As Integer
-        Dim Point As PointF
         ' The array keeps at least one element so the declaration stays valid when RecordNumber is
         ' 0. The Length check below then skips drawing.
         Dim Points(System.Math.Max(0, Data.RecordNumber - 1)) As PointF
@@ -473,7 +472,7 @@ Public NotInheritable Class Chart
         Dim Index As Integer
         Dim Ratio As Double
         Dim Volume As Double
-        Dim X1, Y1, X2, Y2 As Single
+        Dim X1, Y1, X2 As Single
         Dim Color As Color
         Dim Pen, Line, LineDark, LineLight As Pen
         Dim Brush As Brush
@@ -488,7 +487,7 @@ Public NotInheritable Class Chart
         If Indicator.Style = BririLor.Indicator.Volume.Styles.CurveSimple Or Indicator.Style = BririLor.Indicator.Volume.Styles.CurveSolid Then
 
             Dim ValuesX(1) As Double, ValuesY(1) As Single
-            Dim PolygoPoints(3) As PointF
+            Dim PolygonPoints(3) As PointF
             ' The fill under the curve uses a lighter tint at half the indicator's alpha, so
             ' records behind it stay visible.
             Color = Color.FromArgb(Indicator.Color.A / 2, ControlPaint.Light(Indicator.Color))
@@ -504,11 +503,11 @@ Public NotInheritable Class Chart
                 ' sits on it.
                 ValuesY(0) = m_RectBottom - (Indicator.Height / 100) * (m_RectBottom - m_RectTop) * (ValuesX(0) - Data.RecordMinimal.Volume) / (Data.RecordMaximal.Volume - Data.RecordMinimal.Volume)
                 ValuesY(1) = m_RectBottom - (Indicator.Height / 100) * (m_RectBottom - m_RectTop) * (ValuesX(1) - Data.RecordMinimal.Volume) / (Data.RecordMaximal.Volume - Data.RecordMinimal.Volume)
-                PolygoPoints(0).X = X1 : PolygoPoints(0).Y = ValuesY(0)
-                PolygoPoints(1).X = X2 : PolygoPoints(1).Y = ValuesY(1)
-                PolygoPoints(2).X = X2 : PolygoPoints(2).Y = m_RectBottom - 1
-                PolygoPoints(3).X = X1 : PolygoPoints(3).Y = m_RectBottom - 1
-                If Indicator.Style = BririLor.Indicator.Volume.Styles.CurveSolid Then Graphics.FillPolygon(Brush, PolygoPoints)
+                PolygonPoints(0).X = X1 : PolygonPoints(0).Y = ValuesY(0)
+                PolygonPoints(1).X = X2 : PolygonPoints(1).Y = ValuesY(1)
+                PolygonPoints(2).X = X2 : PolygonPoints(2).Y = m_RectBottom - 1
+                PolygonPoints(3).X = X1 : PolygonPoints(3).Y = m_RectBottom - 1
+                If Indicator.Style = BririLor.Indicator.Volume.Styles.CurveSolid Then Graphics.FillPolygon(Brush, PolygonPoints)
                 Graphics.DrawLine(Pen, X1, ValuesY(0), X2, ValuesY(1))
             Next
             Exit Sub
