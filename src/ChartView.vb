@@ -32,11 +32,11 @@ Public NotInheritable Class ChartView
         If m_Screenshot IsNot Nothing Then m_Screenshot.Dispose()
         m_Screenshot = New Bitmap(Width, Height)
         ' Get the Graphics object from the Bitmap.
-        Dim m_Graphics As Graphics = Graphics.FromImage(m_Screenshot)
+        Dim Graphics As Graphics = Graphics.FromImage(m_Screenshot)
 
         ' Draw the chart.
-        m_Chart.Draw(m_Graphics, New RectangleF(0, 0, Width - 1, Height - 1))
-        m_Graphics.Dispose()
+        m_Chart.Draw(Graphics, New RectangleF(0, 0, Width - 1, Height - 1))
+        Graphics.Dispose()
         m_NeedRebuild = False
 
         m_Autorefresh = Autorefresh
