@@ -26,9 +26,9 @@ Public Class DataImporter
                 (ValueOrder(0) = "Close") Or _
                 (ValueOrder(0) = "Volume") Or _
                 (ValueOrder(0) = "OpenInterest") Then
-                    FormatOrder.Add(ValueOrder(0).Trim(), Convert.ToInt32(ValueOrder(1).Trim()))
+                    FormatOrder.Add(ValueOrder(0), Convert.ToInt32(ValueOrder(1).Trim()))
                 Else
-                    FormatValue.Add(ValueOrder(0).Trim(), ValueOrder(1).Trim())
+                    FormatValue.Add(ValueOrder(0), ValueOrder(1).Trim())
                 End If
             End If
         Next Field
@@ -126,7 +126,7 @@ Public Class DataImporter
             Dim Record As Record
             Dim Records As RecordSet
             Dim Reader As StreamReader = Nothing
-            Dim DateValue As String
+            Dim DateFormat As String
             Dim TimeFormat As String
 
             Records = New RecordSet(Market, Ticker, CStr(TimeInterval))
@@ -140,7 +140,7 @@ Public Class DataImporter
                 RecordLine = Reader.ReadLine()
                 If RecordLine Is Nothing Then Return Nothing
                 If RecordLine.IndexOf("<") < 0 Then Return Nothing
-                DateValue = "yyyyMMdd"
+                DateFormat = "yyyyMMdd"
                 TimeFormat = "HHmmss"
                 DateIndex = -1
                 TimeIndex = -1
@@ -174,11 +174,11 @@ Public Class DataImporter
                             Case Else
                                 If FieldName.StartsWith("DT") Then
                                     DateIndex = Index
-                                    DateValue = ""
+                                    DateFormat = ""
                                     For CharIndex = 1 To FieldName.Length - 1
-                                        If FieldName.Chars(CharIndex) = "Y" Then DateValue = DateValue + "y"
-                                        If FieldName.Chars(CharIndex) = "M" Then DateValue = DateValue + "M"
-                                        If FieldName.Chars(CharIndex) = "D" Then DateValue = DateValue + "d"
+                                        If FieldName.Chars(CharIndex) = "Y" Then DateFormat = DateFormat + "y"
+                                        If FieldName.Chars(CharIndex) = "M" Then DateFormat = DateFormat + "M"
+                                        If FieldName.Chars(CharIndex) = "D" Then DateFormat = DateFormat + "d"
                                     Next CharIndex
                                 End If
                         End Select
@@ -200,11 +200,11 @@ Public Class DataImporter
                     Record.Lock()
 
                     If (DateIndex >= 0) And (TimeIndex < 0) Then
-                        Record.Time = System.DateTime.ParseExact(RecordFields(DateIndex).Trim(), DateValue, CultureInfo.InvariantCulture)
+                        Record.Time = System.DateTime.ParseExact(RecordFields(DateIndex).Trim(), DateFormat, CultureInfo.InvariantCulture)
                     ElseIf (DateIndex < 0) And (TimeIndex >= 0) Then
                         Record.Time = System.DateTime.ParseExact(RecordFields(TimeIndex).Trim(), TimeFormat, CultureInfo.InvariantCulture)
                     ElseIf (DateIndex >= 0) And (TimeIndex >= 0) Then
-                        Record.Time = Date.ParseExact(RecordFields(DateIndex).Trim() + RecordFields(TimeIndex).Trim(), DateValue + TimeFormat, CultureInfo.InvariantCulture)
+                        Record.Time = Date.ParseExact(RecordFields(DateIndex).Trim() + RecordFields(TimeIndex).Trim(), DateFormat + TimeFormat, CultureInfo.InvariantCulture)
                     End If
 
                     If OpenIndex >= 0 Then Record.Open = Double.Parse(RecordFields(OpenIndex).Trim(), CultureInfo.InvariantCulture)
