@@ -112,7 +112,7 @@ Friend NotInheritable Class Data
         m_RecordRight = New Record()
 
         ' Create a fictive records list.
-        m_Records = New RecordSet(String.Empty, String.Empty, CStr(7))
+        m_Records = New RecordSet(String.Empty, String.Empty, CStr(TimeIntervals.Day))
 
     End Sub
 
